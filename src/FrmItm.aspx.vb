@@ -1,0 +1,286 @@
+#Region " Imports "
+
+Imports System.IO
+
+Imports iData.iProvider
+Imports iMethods.Functions
+
+Imports outPost.Shared
+
+Imports Veltarix.Shared
+Imports Veltarix.Client
+Imports Veltarix.Client.Package
+Imports Veltarix.Client.Package.Methods
+
+#End Region
+Public Class FrmItm
+    Inherits System.Web.UI.Page
+
+#Region " Parameters "
+
+    Private _ZIPHandler As StreamDownloader
+
+#End Region
+#Region " Properties "
+
+    Private ItemSession As SessionStructure
+
+#End Region
+
+#Region " Pageload "
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+
+        ' Required by the Web Form Designer.
+        InitializeComponent()
+    End Sub
+
+#Region "Web Form Designer Generated Code"
+
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    Private designerPlaceholderDeclaration As System.Object
+
+#End Region
+
+#Region " Page_Load "
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+        If Not IsPostBack Then
+            Loader()
+        End If
+
+    End Sub
+
+#End Region
+
+#End Region
+
+#Region " Loader_Phase "
+
+    Public Sub Loader()
+        Try
+
+            Try
+                If Request("ext") IsNot Nothing Then
+                    SetCompressedStream(Context.ApplicationInstance)
+
+                    Dim mStrm As IO.MemoryStream = RequestGetIconStream(Request("ext").ToString())
+                    If mStrm Is Nothing Then Return
+                    Response.Clear()
+                    Response.ContentType = "image/jpeg"
+                    ' Write out the new contents
+                    mStrm.WriteTo(Response.OutputStream)
+                    mStrm.Close()
+                    mStrm = Nothing
+                    Return
+                End If
+
+                If Request("img") IsNot Nothing AndAlso Request.QueryString.Count > 1 Then
+                    SetCompressedStream(Context.ApplicationInstance)
+
+                    Dim mStreem As IO.MemoryStream = RequestGetThumbnail(Convert.ToInt64(Request.QueryString(0)), CShort(Request.QueryString(1)))
+                    If mStreem Is Nothing Then Return
+
+                    Response.Clear()
+                    Response.ContentType = "image/jpeg"
+                    Response.OutputStream.Write(mStreem.ToArray, 0, mStreem.ToArray.Length)
+                    mStreem.Close()
+                    mStreem = Nothing
+                    Return
+                End If
+
+                If Request("dir") IsNot Nothing Then
+                    SetCompressedStream(Context.ApplicationInstance)
+
+                    Dim dir As String = Request("dir")
+                    Dim filex As String = Veltarix.Client.Main.VeltarixDefaulteWebDirectory & "/outPost/".Replace("/", "\") & dir.Replace("/", "\")
+                    Dim AccessDenied As Boolean = dir.IndexOf("..") >= 0 OrElse dir.IndexOfAny(New Char() {Convert.ToChar("%"), _
+                                                                                                            Convert.ToChar(">"), _
+                                                                                                            Convert.ToChar("<"), _
+                                                                                                            Convert.ToChar("$"), _
+                                                                                                            Convert.ToChar(":")}) >= 0
+                    If AccessDenied Then
+                        Response.Write("Access denied " & Server.HtmlEncode(dir)) : Return
+                    End If
+                    If iMethods.Functions.IsImage(Request("dir")) Then
+                        If File.Exists(filex) Then Response.WriteFile(filex)
+                    Else
+                        If File.Exists(filex) Then
+                            Dim XContent As String = ReadFromFile(filex)
+                            If XContent <> "" Then
+                                Response.Clear()
+                                Response.Write(XContent)
+                            End If
+                        End If
+                    End If
+                    Return
+                End If
+
+                If Request("flaid") IsNot Nothing Then
+                    Dim dldStrim As New Strm()
+                    dldStrim.ProcessRequest(Context)
+                    Return
+                End If
+
+                If Request("id") IsNot Nothing Then
+                    Dim ItemStructure As SessionStructure = RequestGetSingleFile(Convert.ToInt64(GetRecordIdFrom()), 0)
+
+                    If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier Then
+                        ItemStructure.LoginUserName = outPost.Shared.Main.Structure_Property(Session).LoginUserName
+                    Else
+                        ItemStructure.LoginUserName = "Somebody"
+                        If ItemStructure.Error = ErrorCase.NoError Then ItemStructure.Error = ErrorCase.UserAuthenticationError
+                    End If
+
+                    If ItemStructure.Error = ErrorCase.NoError AndAlso Not Convert.ToBoolean(Context.Session("IsAuthenticated")) Then
+                        ItemStructure.Error = ErrorCase.UserAuthenticationError
+                    ElseIf outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso [String].Compare(Convert.ToString(ItemStructure.GroupIdentifier), Convert.ToString(outPost.Shared.Main.Structure_Property(Session).GroupIdentifier)) <> 0 Then
+                        ItemStructure.Error = ErrorCase.UserAuthenticationError
+                    Else
+                        If Context.Request.QueryString(0).Split(Convert.ToChar("!")).Length > 1 Then
+                            If [String].Compare(Convert.ToString(ItemStructure.ItemIdentifier), Context.Request.QueryString(0).Split(Convert.ToChar("!"))(1).Split(Convert.ToChar("."))(0)) <> 0 Then
+                                ItemStructure.Error = Veltarix.Client.Package.Methods.ErrorCase.UserAuthenticationError
+                            End If
+                        End If
+                    End If
+
+                    Select Case ItemStructure.Error
+                        Case ErrorCase.[FileNotExist]
+                            RaiseHttpEvents(Events.EventAction.DownloadError, ItemStructure, Nothing)
+                            Response.Write(Web.DownloadFileNotFoundHtmlFormat)
+                        Case ErrorCase.DownloadAttemptsOverquoted
+                            RaiseHttpEvents(Events.EventAction.DownloadAttemptRichedMaximumNumber, ItemStructure, Nothing)
+                            Response.Write(Web.RichedMaxDownloadsHtmlFormat)
+                        Case ErrorCase.IncorrectGroupAuthentication, ErrorCase.IncorrectGroupIdentifier
+                            Response.Write("Access denied." & vbCrLf & "This package has Expired.")
+                        Case ErrorCase.PartFilesIdentifierNotFound
+                            RaiseHttpEvents(Events.EventAction.DownloadError, ItemStructure, Nothing)
+                            Response.Write(Web.DownloadFileNotFoundHtmlFormat)
+                        Case ErrorCase.NoError
+                            Session("FilePath") = ItemStructure.ItemFullName
+                            Session("DeleteAlternativeFilePath") = False
+                            ItemStructure.ItemEventUnicID = System.Guid.NewGuid.ToString
+                            ItemStructure.IsLocal = Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress)
+                            _ZIPHandler = New StreamDownloader(ItemStructure)
+                            _ZIPHandler.ProcessRequest(Context)
+                        Case ErrorCase.UserAuthenticationError
+                            outPost.Shared.Main.Structure_Property(Session) = New SessionStructure()
+                            outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = Convert.ToInt64(ItemStructure.GroupIdentifier)
+                            Context.Session("RedirectURL") = Context.Request.RawUrl
+                            If Context.Session("RedirectURL") IsNot Nothing Then
+                                Dim URLStr As String = outPost.Shared.Main.RedirectToLoginURL("redirect", "local")
+
+                                Response.AppendHeader("Refresh", "0;URL=" & URLStr)
+                            End If
+                    End Select
+
+                    Return
+                End If
+
+                If Request("fdr") IsNot Nothing Then
+                    Dim ItemStructure As SessionStructure
+                    If Request.QueryString.Count > 1 AndAlso Request.QueryString(1).ToLower = "all.zip".ToLower Then
+                        ItemStructure = RequestGetMultipleFiles(Convert.ToInt64(GetRecordIdFrom), _
+                                                                True, _
+                                                                0, _
+                                                                "", _
+                                                                True)
+                    Else
+                        ItemStructure = RequestGetMultipleFiles(Convert.ToInt64(GetRecordIdFrom), False, 0, "", True)
+                    End If
+
+                    If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing Then
+                        ItemStructure.LoginUserName = outPost.Shared.Main.Structure_Property(Session).LoginUserName
+                        ItemStructure.GroupIdentifier = outPost.Shared.Main.Structure_Property(Session).GroupIdentifier
+                    Else
+                        ItemStructure.LoginUserName = "Somebody"
+                    End If
+
+                    Select Case ItemStructure.Error
+                        Case ErrorCase.[FileNotExist]
+                            Response.Write(Web.DownloadFileNotFoundHtmlFormat)
+                        Case ErrorCase.DownloadAttemptsOverquoted
+                        Case ErrorCase.IncorrectGroupAuthentication, ErrorCase.IncorrectGroupIdentifier
+                            Response.Write("Access denied." & vbCrLf & "This package has Expired.")
+                        Case ErrorCase.PartFilesIdentifierNotFound
+                            Response.Write(Web.DownloadFileNotFoundHtmlFormat)
+                        Case ErrorCase.NoError
+                            Session("FilePath") = ItemStructure.ItemFullName
+                            If ItemStructure.TempFileToDelete IsNot Nothing Then Session("DeleteAlternativeFilePath") = True
+                            ItemStructure.IsLocal = Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress)
+                            ItemStructure.ItemEventUnicID = System.Guid.NewGuid.ToString
+                            _ZIPHandler = New StreamDownloader(ItemStructure)
+                            _ZIPHandler.ProcessRequest(Context)
+                    End Select
+                    Return
+                End If
+
+                If Request("part") IsNot Nothing Then
+
+                    SetCompressedStream(Context.ApplicationInstance)
+                    Dim XPart() As String = Request("part").Split(Convert.ToChar("@"))
+                    If XPart.Length > 1 Then
+                        Response.Clear()
+                        Response.Write(GetPackagePart(CInt(XPart(0)), Convert.ToInt64(XPart(1))))
+                    End If
+
+                ElseIf _
+                    Request("fc") IsNot Nothing AndAlso
+                    Request("fc").ToString <> "" Then
+                    Select Case Request("fc").ToString.ToLower
+                        Case "testCon".ToLower
+                            Response.Clear()
+                            If Request.QueryString.Count > 1 Then
+                                If Request.QueryString(1).ToString.ToLower = Convert.ToString(Veltarix.Client.Main.Get_UserID).ToLower Then
+                                    Response.Write("1@")
+                                Else
+                                    Response.Write("0@")
+                                End If
+                            Else
+                                Response.Write("0@")
+                            End If
+                    End Select
+                End If
+            Catch ex As Exception
+
+            End Try
+        Finally
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Gets a long number from Querystring
+    ''' </summary>
+    ''' <returns></returns>
+    Public Function GetRecordIdFrom() As Long
+
+        Try
+            If Request.QueryString(0).Split(Convert.ToChar("!")).Length > 1 Then
+                Session("ClientKey") = Convert.ToInt64(Request.QueryString(0).Split(Convert.ToChar("!"))(0))
+                GetRecordIdFrom = Convert.ToInt64(Split(Request.QueryString(0).Split(Convert.ToChar("!"))(1), ".")(0))
+            Else
+                Dim MyValue() As String = Split(Request.QueryString(0), ".")
+                If MyValue.Length > 1 Then
+                    GetRecordIdFrom = Convert.ToInt64(MyValue(0))
+                Else
+                    GetRecordIdFrom = Convert.ToInt64(Request.QueryString(0))
+                End If
+            End If
+        Catch ex As Exception
+            If Request.QueryString(0) <> "0" Then GetRecordIdFrom = Convert.ToInt64(Request.QueryString(0))
+        End Try
+
+    End Function
+
+#End Region
+
+#Region " Private_Methods "
+
+#End Region
+
+End Class
