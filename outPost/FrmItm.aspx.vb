@@ -150,15 +150,15 @@ Public Class FrmItm
 
                     Select Case ItemStructure.Error
                         Case ErrorCase.[FileNotExist]
-                            RaiseHttpEvents(Events.EventAction.DownloadError, ItemStructure, Nothing)
+                            RaiseHttpEvents(Package.Events.EventAction.DownloadError, ItemStructure, Nothing)
                             Response.Write(Web.DownloadFileNotFoundHtmlFormat)
                         Case ErrorCase.DownloadAttemptsOverquoted
-                            RaiseHttpEvents(Events.EventAction.DownloadAttemptRichedMaximumNumber, ItemStructure, Nothing)
+                            RaiseHttpEvents(Package.Events.EventAction.DownloadAttemptRichedMaximumNumber, ItemStructure, Nothing)
                             Response.Write(Web.RichedMaxDownloadsHtmlFormat)
                         Case ErrorCase.IncorrectGroupAuthentication, ErrorCase.IncorrectGroupIdentifier
                             Response.Write("Access denied." & vbCrLf & "This package has Expired.")
                         Case ErrorCase.PartFilesIdentifierNotFound
-                            RaiseHttpEvents(Events.EventAction.DownloadError, ItemStructure, Nothing)
+                            RaiseHttpEvents(Package.Events.EventAction.DownloadError, ItemStructure, Nothing)
                             Response.Write(Web.DownloadFileNotFoundHtmlFormat)
                         Case ErrorCase.NoError
                             Session("FilePath") = ItemStructure.ItemFullName
