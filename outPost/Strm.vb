@@ -68,7 +68,7 @@ Public Class Strm
 		context.Response.Cache.SetLastModified(DateTime.Now)
 		context.Response.AppendHeader("Content-Type", "video/x-flv")
 
-		context.Response.AppendHeader("Content-Length", 0.ToString())
+		context.Response.AppendHeader("Content-Length", FileSize.ToString())
 
 
 		Try
