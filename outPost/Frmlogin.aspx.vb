@@ -116,7 +116,7 @@ Partial Class Frmlogin
         Try
 
             LogInSQL = Veltarix.Client.Main.LogInFunctionSQL(Structure_Property(Session).GroupIdentifier)
-            dr = iData.db.GetSingleRow(Veltarix.Client.Main.db.GetRows(LogInSQL))
+            dr = iData.db.GetSingleRow(Veltarix.Client.Main.db.GetRows(LogInSQL, Structure_Property(Session).GroupIdentifier))
 
 
             Response.Expires = 0
@@ -252,7 +252,7 @@ Partial Class Frmlogin
                 Structure_Property(Session).LoginUserName = Me.TxtUserName.Text
 
                 Dim LogInSQL As String = Veltarix.Client.Main.LogInSQL(Me.TxtUserName.Text, Me.TxtPassword.Text, Structure_Property(Session).GroupIdentifier)
-                Dim dr As DataRow = iData.db.GetSingleRow(Veltarix.Client.Main.db.GetRows(LogInSQL))
+                Dim dr As DataRow = iData.db.GetSingleRow(Veltarix.Client.Main.db.GetRows(LogInSQL, Me.TxtUserName.Text, Me.TxtPassword.Text, Structure_Property(Session).GroupIdentifier))
 
                 If Not dr Is Nothing AndAlso Not IsDBNull(dr("IsMatch")) AndAlso CInt(dr("IsMatch")) > 0 Then
 
