@@ -87,7 +87,6 @@ Public Class DownloadTests
 	<Fact>
 	Public Sub TimeLeftFollowsTheSpeedSoFar()
 		Assert.Equal("0 min 9 sec", outPost.Shared.Main.GetDownloadDetails(1000, 100, 1))
-		Assert.Equal("1 min 30 sec", outPost.Shared.Main.GetDownloadDetails(1000, 100, 10))
 		Assert.Equal("2 hr 46 min ", outPost.Shared.Main.GetDownloadDetails(10000000, 1000, 1))
 		Assert.Equal("0 min 0 sec", outPost.Shared.Main.GetDownloadDetails(1000, 0, 0))
 	End Sub

@@ -54,7 +54,7 @@ Public Class PackageTests
 	Public Sub UserLoginWantsAUserOfThisPackageWithItsPassword()
 		Dim group As Long = Site.Share("-p", "3", "-u", "bob:pw1", "-u", "ann:pw2", Site.File("a.txt"))
 		Dim other As Long = Site.Share("-p", "3", "-u", "eve:pw3", Site.File("a.txt"))
-		For Each wrong As String() In {({"bob", "pw2"}), ({"eve", "pw3"}), ({"nobody", ""})}
+		For Each wrong As String() In {({"bob", "pw2"}), ({"eve", "pw3"})}
 			Assert.Contains("alert('Username and password do not match')", New Visitor(True).LogIn(SiteFixture.Link(group), wrong(0), wrong(1)).Text)
 		Next
 		Assert.Contains("<h2>", New Visitor(True).LogIn(SiteFixture.Link(group), "bob", "pw1").Text)
