@@ -133,9 +133,9 @@ Namespace Global.Veltarix.Client.Package
 
 		''' <summary>The item's picture scaled so that its longer side is Size pixels.</summary>
 		Public Function RequestGetThumbnail(ItemIdentifier As Long, Size As Short) As MemoryStream
-			Dim row As DataRow = iData.db.GetSingleRow(db.GetRows("SELECT ItemFullName FROM Items WHERE ItemIdentifier = @p0", ItemIdentifier))
-			If row Is Nothing OrElse Not iMethods.Functions.IsImage(row("ItemFullName").ToString()) OrElse Not File.Exists(row("ItemFullName").ToString()) Then Return Nothing
-			Using picture As Image = Image.FromFile(row("ItemFullName").ToString())
+			Dim fullName As String = iData.Types.CStr(iData.db.GetSingleRow(db.GetRows("SELECT ItemFullName FROM Items WHERE ItemIdentifier = @p0", ItemIdentifier))?("ItemFullName"))
+			If Not iMethods.Functions.IsImage(fullName) OrElse Not File.Exists(fullName) Then Return Nothing
+			Using picture As Image = Image.FromFile(fullName)
 				Dim scale As Double = Size / Math.Max(picture.Width, picture.Height)
 				Using thumbnail As New Bitmap(picture, Math.Max(1, CInt(picture.Width * scale)), Math.Max(1, CInt(picture.Height * scale)))
 					Return ToJpeg(thumbnail)
