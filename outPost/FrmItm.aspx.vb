@@ -193,17 +193,19 @@ Public Class FrmItm
                         ItemStructure = RequestGetMultipleFiles(Convert.ToInt64(GetRecordIdFrom), False, 0, "", True)
                     End If
 
-                    If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing Then
+                    If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso Convert.ToBoolean(Context.Session("IsAuthenticated")) AndAlso outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier Then
                         ItemStructure.LoginUserName = outPost.Shared.Main.Structure_Property(Session).LoginUserName
                         ItemStructure.GroupIdentifier = outPost.Shared.Main.Structure_Property(Session).GroupIdentifier
                     Else
                         ItemStructure.LoginUserName = "Somebody"
+                        If ItemStructure.Error = ErrorCase.NoError Then ItemStructure.Error = ErrorCase.UserAuthenticationError
                     End If
 
                     Select Case ItemStructure.Error
                         Case ErrorCase.[FileNotExist]
                             Response.Write(Web.DownloadFileNotFoundHtmlFormat)
                         Case ErrorCase.DownloadAttemptsOverquoted
+                            Response.Write(Web.RichedMaxDownloadsHtmlFormat)
                         Case ErrorCase.IncorrectGroupAuthentication, ErrorCase.IncorrectGroupIdentifier
                             Response.Write("Access denied." & vbCrLf & "This package has Expired.")
                         Case ErrorCase.PartFilesIdentifierNotFound
@@ -215,6 +217,12 @@ Public Class FrmItm
                             ItemStructure.ItemEventUnicID = System.Guid.NewGuid.ToString
                             _ZIPHandler = New StreamDownloader(ItemStructure)
                             _ZIPHandler.ProcessRequest(Context)
+                        Case ErrorCase.UserAuthenticationError
+                            File.Delete(ItemStructure.TempFileToDelete)
+                            outPost.Shared.Main.Structure_Property(Session) = New SessionStructure()
+                            outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier
+                            Context.Session("RedirectURL") = Context.Request.RawUrl
+                            Response.AppendHeader("Refresh", "0;URL=" & outPost.Shared.Main.RedirectToLoginURL("redirect", "local"))
                     End Select
                     Return
                 End If
@@ -246,7 +254,7 @@ Public Class FrmItm
                     End Select
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
         Finally
         End Try
@@ -272,7 +280,7 @@ Public Class FrmItm
                 End If
             End If
         Catch ex As Exception
-            If Request.QueryString(0) <> "0" Then GetRecordIdFrom = Convert.ToInt64(Request.QueryString(0))
+            If Request.QueryString(0) <> "0" Then GetRecordIdFrom = Convert.ToInt64(Val(Request.QueryString(0)))
         End Try
 
     End Function

@@ -96,10 +96,10 @@ Partial Class Frmlogin
         Dim RecID As String = Request.QueryString(0)
         If RecID.Split(CChar("!")).Length > 1 Then
             Structure_Property(Session) = New SessionStructure
-            Structure_Property(Session).GroupIdentifier = CLng(Request.QueryString(0).Split(CChar("!"))(0))
+            Structure_Property(Session).GroupIdentifier = CLng(Val(Request.QueryString(0).Split(CChar("!"))(0)))
         Else
             Structure_Property(Session) = New SessionStructure
-            Structure_Property(Session).GroupIdentifier = CLng(Request("id"))
+            Structure_Property(Session).GroupIdentifier = CLng(Val(Request("id")))
         End If
 
 
@@ -190,8 +190,8 @@ Partial Class Frmlogin
 
             End If
         Catch
-            RaiseHttpEvents(EventAction.PackageRemoved, Structure_Property(Session), Nothing)
-            Response.Write("Access denied. This package has been removed")
+            RaiseHttpEvents(EventAction.Error_, Structure_Property(Session), Nothing)
+            Response.Write("Access denied.")
 
             Exit Sub
 

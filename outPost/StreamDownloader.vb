@@ -113,7 +113,7 @@ Public Class StreamDownloader
 			Dim encodedFilename As String
 			If objContext.Request.Browser.Browser.IndexOf("Netscape") >= 0 Then
 				encodedFilename = HttpUtility.UrlEncode(Path.GetFileName(FilePath), Encoding.UTF8).Replace(Convert.ToChar("+"), "%20")
-				objResponse.AppendHeader("Content-Disposition", "attachment; filename*='utf-8'" & encodedFilename & ";")
+				objResponse.AppendHeader("Content-Disposition", "attachment; filename*=utf-8''" & encodedFilename & ";")
 			Else
 				encodedFilename = HttpUtility.UrlEncode(Path.GetFileName(FilePath), Encoding.UTF8).Replace(Convert.ToChar("+"), " ")
 				objResponse.AppendHeader("Content-Disposition", "attachment; filename=" & encodedFilename & ";")
@@ -128,6 +128,7 @@ Public Class StreamDownloader
 				fs = New System.IO.FileStream(FilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
 			Catch ex As System.IO.IOException
 				Dim FilePathInCache As String = System.IO.Path.GetTempFileName()
+				ItemSession.TempFileToDelete = FilePathInCache
 				Try
 					File.Copy(FilePath, FilePathInCache, True)
 					FilePath = Nothing
@@ -136,7 +137,7 @@ Public Class StreamDownloader
 					objContext.Session("DeleteAlternativeFilePath") = True
 				Catch
 					fs = Nothing
-					Return
+					Throw
 				End Try
 			End Try
 
@@ -175,7 +176,7 @@ Public Class StreamDownloader
 				End If
 			End While
 
-			If bTransmitted = True Then
+			If bTransmitted = True OrElse CancelOperation = True Then
 				RaiseHttpEvents(EventAction.Cancel, ItemSession, Nothing)
 			Else
 				RaiseHttpEvents(EventAction.Finish, ItemSession, Nothing)

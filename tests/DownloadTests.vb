@@ -53,10 +53,13 @@ Public Class DownloadTests
 	<Fact>
 	Public Sub FolderAndWholePackageComeAsZips()
 		Dim group As Long = Site.Share("-n", "Zipped", Site.File("a.txt"), Site.File("folder"))
-		Using folder As New ZipArchive(New MemoryStream(New Visitor().Open($"FrmItm.aspx?fdr={group}!{Site.Items(group)(1)}").Body))
+		Dim visitor As New Visitor()
+		Assert.Equal("0;URL=Frmlogin.aspx?id=redirect!local", visitor.Open($"FrmItm.aspx?fdr={group}&f=all.zip").Headers("Refresh"))
+		visitor.Open(SiteFixture.Link(group))
+		Using folder As New ZipArchive(New MemoryStream(visitor.Open($"FrmItm.aspx?fdr={group}!{Site.Items(group)(1)}").Body))
 			Assert.Equal({"folder/b.txt"}, folder.Entries.Select(Function(e) e.FullName))
 		End Using
-		Dim all As Answer = New Visitor().Open($"FrmItm.aspx?fdr={group}&f=all.zip")
+		Dim all As Answer = visitor.Open($"FrmItm.aspx?fdr={group}&f=all.zip")
 		Assert.Equal("attachment; filename=Zipped.zip;", all.Headers("Content-Disposition"))
 		Using package As New ZipArchive(New MemoryStream(all.Body))
 			Assert.Equal({"a.txt", "folder/b.txt"}, package.Entries.Select(Function(e) e.FullName))

@@ -32,6 +32,7 @@ Public Class PackageTests
 		Assert.Contains("<h2>", New Visitor().Open(SiteFixture.Link(Site.Share("-e", "2099-01-01", Site.File("a.txt")))).Text)
 		Assert.StartsWith("Access denied. This package has been removed", New Visitor().Open(SiteFixture.Link(Site.Share("-i", Site.File("a.txt")))).Text)
 		Assert.StartsWith("Access denied. This package has been removed", New Visitor().Open(SiteFixture.Link(987654)).Text)
+		Assert.StartsWith("Access denied. This package has been removed", New Visitor().Open("Frmlogin.aspx?id=redirect!local").Text)
 		Assert.StartsWith("Access denied [006]", New Visitor().Open("Frmlogin.aspx").Text)
 	End Sub
 
@@ -107,6 +108,8 @@ Public Class PackageTests
 			Assert.Equal({50, 25}, {thumbnail.Width, thumbnail.Height})
 		End Using
 		Assert.Empty(New Visitor().Open($"FrmItm.aspx?img={items(1)}&s=50").Body)
+		Dim failed As WebException = Assert.Throws(Of WebException)(Function() New Visitor().Open($"FrmItm.aspx?img={items(0)}&s=big"))
+		Assert.Equal(HttpStatusCode.InternalServerError, CType(failed.Response, HttpWebResponse).StatusCode)
 	End Sub
 
 	<Fact>
