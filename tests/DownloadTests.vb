@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>Jobs 9, 10, 11 and 16: downloads of a file, a folder or the whole package, the video stream and the progress.</summary>
+''' <summary>Downloads of a file, a folder or the whole package, the video stream and the progress.</summary>
 <Collection("site")>
 Public Class DownloadTests
 	Private ReadOnly Site As SiteFixture

@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>Jobs 2 to 8: opening a package, logging in, the package page, its parts and pictures.</summary>
+''' <summary>Opening a package, logging in, the package page, its parts and pictures.</summary>
 <Collection("site")>
 Public Class PackageTests
 	Private ReadOnly Site As SiteFixture

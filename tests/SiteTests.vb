@@ -1,4 +1,4 @@
-''' <summary>Jobs 1, 12, 13, 14 and 15: the start, the connection test, the upload sink, the frameset and the test pages.</summary>
+''' <summary>The start, the connection test, the upload sink, the frameset and the test pages.</summary>
 <Collection("site")>
 Public Class SiteTests
 	Private ReadOnly Site As SiteFixture
