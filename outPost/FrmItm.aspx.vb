@@ -97,7 +97,7 @@ Public Class FrmItm
                     SetCompressedStream(Context.ApplicationInstance)
 
                     Dim dir As String = Request("dir")
-                    Dim filex As String = Veltarix.Client.Main.VeltarixDefaulteWebDirectory & "/outPost/".Replace("/", "\") & dir.Replace("/", "\")
+                    Dim filex As String = Veltarix.Client.Main.VeltarixDefaultWebDirectory & "/outPost/".Replace("/", "\") & dir.Replace("/", "\")
                     Dim AccessDenied As Boolean = dir.IndexOf("..") >= 0 OrElse dir.IndexOfAny(New Char() {Convert.ToChar("%"), _
                                                                                                             Convert.ToChar(">"), _
                                                                                                             Convert.ToChar("<"), _

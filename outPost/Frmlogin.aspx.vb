@@ -122,7 +122,7 @@ Partial Class Frmlogin
             Response.Expires = 0
             Response.ExpiresAbsolute = Now.AddDays(1)
             Server.ScriptTimeout = 600000
-            Structure_Property(Session).GrpupEventUnicID = System.Guid.NewGuid().ToString
+            Structure_Property(Session).GroupEventUnicID = System.Guid.NewGuid().ToString
             Structure_Property(Session).IsLocal = Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress)
 
             If Not dr Is Nothing Then
@@ -221,7 +221,7 @@ Partial Class Frmlogin
                 Else
 
                     JavaScriptMessage("Please provide your name", Me)
-                    Structure_Property(Session).GrpupEventUnicID = System.Guid.NewGuid.ToString
+                    Structure_Property(Session).GroupEventUnicID = System.Guid.NewGuid.ToString
 
                     loginStyle(Frmlogin.LoginState.SimpleName)
 
@@ -240,7 +240,7 @@ Partial Class Frmlogin
 
                     JavaScriptMessage("Wrong password", Me)
 
-                    Structure_Property(Session).GrpupEventUnicID = System.Guid.NewGuid.ToString
+                    Structure_Property(Session).GroupEventUnicID = System.Guid.NewGuid.ToString
 
                     loginStyle(Frmlogin.LoginState.Password)
 
@@ -266,7 +266,7 @@ Partial Class Frmlogin
 
                     JavaScriptMessage("Username and password do not match", Me)
 
-                    Structure_Property(Session).GrpupEventUnicID = System.Guid.NewGuid.ToString
+                    Structure_Property(Session).GroupEventUnicID = System.Guid.NewGuid.ToString
                     Me.TxtUserName.Text = Structure_Property(Session).LoginUserName
                     loginStyle(Frmlogin.LoginState.UsernameAndPassword)
 

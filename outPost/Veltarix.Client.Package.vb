@@ -36,7 +36,7 @@ Namespace Global.Veltarix.Client.Package
 
 		Public Class SessionStructure
 			Public GroupIdentifier As Long
-			Public GrpupEventUnicID As String
+			Public GroupEventUnicID As String
 			Public ItemEventUnicID As String
 			Public LoginUserName As String
 			Public LoginPassword As String

@@ -11,7 +11,7 @@ Namespace Global.Veltarix.Client
 	Public Module Main
 
 		Public db As iData.db
-		Public VeltarixDefaulteWebDirectory As String
+		Public VeltarixDefaultWebDirectory As String
 		Public Const LoginURL As String = "Frmlogin.aspx?id="
 
 		Private Const ItemsSQL As String = "SELECT ItemIdentifier, GroupIdentifier, ItemFullName FROM Items WHERE GroupIdentifier = @p0 ORDER BY ItemIdentifier"
@@ -19,7 +19,7 @@ Namespace Global.Veltarix.Client
 		''' <summary>Opens the database and finds the web directory: the parent of the site's own folder.</summary>
 		Public Sub RegisterComponents(runTime As iData.iProvider.runTimeType)
 			db = New iData.db(ConfigurationManager.ConnectionStrings("outPost").ConnectionString)
-			VeltarixDefaulteWebDirectory = Directory.GetParent(HttpRuntime.AppDomainAppPath.TrimEnd("/"c, "\"c)).FullName
+			VeltarixDefaultWebDirectory = Directory.GetParent(HttpRuntime.AppDomainAppPath.TrimEnd("/"c, "\"c)).FullName
 		End Sub
 
 		''' <summary>True when the request comes from this machine.</summary>
@@ -85,9 +85,9 @@ Namespace Global.Veltarix.Client
 			End Using
 		End Function
 
-		Public Sub AddRrecordToHistryEvents(action As EventAction, session As SessionStructure)
+		Public Sub AddRecordToHistoryEvents(action As EventAction, session As SessionStructure)
 			db.GetRows("INSERT INTO HistoryEvents (EventTime, EventAction, GroupIdentifier, ItemIdentifier, LoginUserName, EventID) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-				DateTime.Now, action.ToString(), session.GroupIdentifier, session.ItemIdentifier, session.LoginUserName, If(session.ItemEventUnicID, session.GrpupEventUnicID))
+				DateTime.Now, action.ToString(), session.GroupIdentifier, session.ItemIdentifier, session.LoginUserName, If(session.ItemEventUnicID, session.GroupEventUnicID))
 		End Sub
 
 	End Module

@@ -59,7 +59,7 @@ Public Class Main
 		Try
 			Dim action As EventAction = CType(CType(data, Object())(0), EventAction)
 			Dim session As SessionStructure = CType(CType(data, Object())(1), SessionStructure)
-			AddRrecordToHistryEvents(action, session)
+			AddRecordToHistoryEvents(action, session)
 
 
 			If Veltarix.Client.Instanse.Sender.ClientManager.RaiseHttpEvent(action, session) = True Then
