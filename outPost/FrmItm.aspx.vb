@@ -18,7 +18,7 @@ Public Class FrmItm
 
 #Region " Parameters "
 
-    Private _ZIPHandler As StreamDownloader
+    Private _StreamDownloader As StreamDownloader
 
 #End Region
 #Region " Properties "
@@ -82,14 +82,14 @@ Public Class FrmItm
                 If Request("img") IsNot Nothing AndAlso Request.QueryString.Count > 1 Then
                     SetCompressedStream(Context.ApplicationInstance)
 
-                    Dim mStreem As IO.MemoryStream = RequestGetThumbnail(Convert.ToInt64(Request.QueryString(0)), CShort(Request.QueryString(1)))
-                    If mStreem Is Nothing Then Return
+                    Dim mStream As IO.MemoryStream = RequestGetThumbnail(Convert.ToInt64(Request.QueryString(0)), CShort(Request.QueryString(1)))
+                    If mStream Is Nothing Then Return
 
                     Response.Clear()
                     Response.ContentType = "image/jpeg"
-                    Response.OutputStream.Write(mStreem.ToArray, 0, mStreem.ToArray.Length)
-                    mStreem.Close()
-                    mStreem = Nothing
+                    Response.OutputStream.Write(mStream.ToArray, 0, mStream.ToArray.Length)
+                    mStream.Close()
+                    mStream = Nothing
                     Return
                 End If
 
@@ -97,7 +97,7 @@ Public Class FrmItm
                     SetCompressedStream(Context.ApplicationInstance)
 
                     Dim dir As String = Request("dir")
-                    Dim filex As String = Veltarix.Client.Main.VeltarixDefaultWebDirectory & "/outPost/".Replace("/", "\") & dir.Replace("/", "\")
+                    Dim FullPath As String = Veltarix.Client.Main.VeltarixDefaultWebDirectory & "/outPost/".Replace("/", "\") & dir.Replace("/", "\")
                     Dim AccessDenied As Boolean = dir.IndexOf("..") >= 0 OrElse dir.IndexOfAny(New Char() {Convert.ToChar("%"), _
                                                                                                             Convert.ToChar(">"), _
                                                                                                             Convert.ToChar("<"), _
@@ -107,13 +107,13 @@ Public Class FrmItm
                         Response.Write("Access denied " & Server.HtmlEncode(dir)) : Return
                     End If
                     If iMethods.Functions.IsImage(Request("dir")) Then
-                        If File.Exists(filex) Then Response.WriteFile(filex)
+                        If File.Exists(FullPath) Then Response.WriteFile(FullPath)
                     Else
-                        If File.Exists(filex) Then
-                            Dim XContent As String = ReadFromFile(filex)
-                            If XContent <> "" Then
+                        If File.Exists(FullPath) Then
+                            Dim FileContent As String = ReadFromFile(FullPath)
+                            If FileContent <> "" Then
                                 Response.Clear()
-                                Response.Write(XContent)
+                                Response.Write(FileContent)
                             End If
                         End If
                     End If
@@ -121,8 +121,8 @@ Public Class FrmItm
                 End If
 
                 If Request("flaid") IsNot Nothing Then
-                    Dim dldStrim As New Strm()
-                    dldStrim.ProcessRequest(Context)
+                    Dim dldStrm As New Strm()
+                    dldStrm.ProcessRequest(Context)
                     Return
                 End If
 
@@ -165,8 +165,8 @@ Public Class FrmItm
                             Session("DeleteAlternativeFilePath") = False
                             ItemStructure.ItemEventUnicID = System.Guid.NewGuid.ToString
                             ItemStructure.IsLocal = Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress)
-                            _ZIPHandler = New StreamDownloader(ItemStructure)
-                            _ZIPHandler.ProcessRequest(Context)
+                            _StreamDownloader = New StreamDownloader(ItemStructure)
+                            _StreamDownloader.ProcessRequest(Context)
                         Case ErrorCase.UserAuthenticationError
                             outPost.Shared.Main.Structure_Property(Session) = New SessionStructure()
                             outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = Convert.ToInt64(ItemStructure.GroupIdentifier)
@@ -215,8 +215,8 @@ Public Class FrmItm
                             If ItemStructure.TempFileToDelete IsNot Nothing Then Session("DeleteAlternativeFilePath") = True
                             ItemStructure.IsLocal = Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress)
                             ItemStructure.ItemEventUnicID = System.Guid.NewGuid.ToString
-                            _ZIPHandler = New StreamDownloader(ItemStructure)
-                            _ZIPHandler.ProcessRequest(Context)
+                            _StreamDownloader = New StreamDownloader(ItemStructure)
+                            _StreamDownloader.ProcessRequest(Context)
                         Case ErrorCase.UserAuthenticationError
                             File.Delete(ItemStructure.TempFileToDelete)
                             outPost.Shared.Main.Structure_Property(Session) = New SessionStructure()
@@ -230,10 +230,10 @@ Public Class FrmItm
                 If Request("part") IsNot Nothing Then
 
                     SetCompressedStream(Context.ApplicationInstance)
-                    Dim XPart() As String = Request("part").Split(Convert.ToChar("@"))
-                    If XPart.Length > 1 Then
+                    Dim PartAndGroup() As String = Request("part").Split(Convert.ToChar("@"))
+                    If PartAndGroup.Length > 1 Then
                         Response.Clear()
-                        Response.Write(GetPackagePart(CInt(XPart(0)), Convert.ToInt64(XPart(1))))
+                        Response.Write(GetPackagePart(CInt(PartAndGroup(0)), Convert.ToInt64(PartAndGroup(1))))
                     End If
 
                 ElseIf _

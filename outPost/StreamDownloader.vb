@@ -64,7 +64,7 @@ Public Class StreamDownloader
 	Public Sub ProcessRequest(objContext As HttpContext) Implements IHttpHandler.ProcessRequest
 
 
-		ProcessRequest1(objContext, ItemSession.ItemFullName)
+		DownloadFile(objContext, ItemSession.ItemFullName)
 
 
 	End Sub
@@ -76,7 +76,7 @@ Public Class StreamDownloader
 		End Get
 	End Property
 #End Region
-	Public Sub ProcessRequest1(ByRef objContext As HttpContext, ByVal FilePath As String)
+	Public Sub DownloadFile(ByRef objContext As HttpContext, ByVal FilePath As String)
 		EntityTag = ItemSession.ItemIdentifier.ToString() & Path.GetExtension(FilePath)
 
 

@@ -38,20 +38,20 @@ Public Class Strm
 
 		Dim FileSize As Long
 		Dim fs As System.IO.FileStream = Nothing
-		Dim ss_ As SessionStructure = RequestGetSingleFile(FileIdentifier, 0)
+		Dim ItemSession As SessionStructure = RequestGetSingleFile(FileIdentifier, 0)
 
 		If outPost.[Shared].Main.Structure_Property(context.Session) Is Nothing = False Then
-			ss_.LoginUserName = outPost.[Shared].Main.Structure_Property(context.Session).LoginUserName
-			ss_.GroupIdentifier = outPost.[Shared].Main.Structure_Property(context.Session).GroupIdentifier
+			ItemSession.LoginUserName = outPost.[Shared].Main.Structure_Property(context.Session).LoginUserName
+			ItemSession.GroupIdentifier = outPost.[Shared].Main.Structure_Property(context.Session).GroupIdentifier
 		Else
-			ss_.LoginUserName = "Somebody"
+			ItemSession.LoginUserName = "Somebody"
 		End If
 
-		If (ss_.Error <> 0) Then
+		If (ItemSession.Error <> 0) Then
 			Exit Sub
 		End If
 
-		Dim FilePath As String = ss_.ItemFullName
+		Dim FilePath As String = ItemSession.ItemFullName
 
 		Dim buffer As Byte() = New Byte(16384) {}
 		Dim read As Integer = 0

@@ -46,11 +46,11 @@ Public Class Main
 			End If
 		End If
 	End Sub
-	Public Shared Sub RaiseHttpEvents(EventAction As EventAction, s_ As SessionStructure, ByRef SD As StreamDownloader)
+	Public Shared Sub RaiseHttpEvents(EventAction As EventAction, session As SessionStructure, ByRef SD As StreamDownloader)
 		Dim myTask As New WaitCallback(AddressOf RaiseHttpEvents_B)
 		Dim data As Object() = New Object(2) {}
 		data(0) = EventAction
-		data(1) = s_
+		data(1) = session
 		data(2) = SD
 		ThreadPool.QueueUserWorkItem(myTask, data)
 	End Sub
@@ -73,12 +73,12 @@ Public Class Main
 	End Sub
 
 
-	Public Shared Property Structure_Property(s_ As HttpSessionState) As SessionStructure
+	Public Shared Property Structure_Property(session As HttpSessionState) As SessionStructure
 		Get
-			Return CType(s_("_SessionStructure"), SessionStructure)
+			Return CType(session("_SessionStructure"), SessionStructure)
 		End Get
 		Set(Value As SessionStructure)
-			s_("_SessionStructure") = Value
+			session("_SessionStructure") = Value
 		End Set
 	End Property
 
