@@ -127,7 +127,7 @@ Public Class FrmItm
                 End If
 
                 If Request("id") IsNot Nothing Then
-                    Dim ItemStructure As SessionStructure = RequestGetSingleFile(Convert.ToInt64(GetRecordIdFrom()), 0)
+                    Dim ItemStructure As SessionStructure = RequestGetSingleFile(GetRecordIdFrom(), 0)
 
                     If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier Then
                         ItemStructure.LoginUserName = outPost.Shared.Main.Structure_Property(Session).LoginUserName
@@ -138,7 +138,7 @@ Public Class FrmItm
 
                     If ItemStructure.Error = ErrorCase.NoError AndAlso Not Convert.ToBoolean(Context.Session("IsAuthenticated")) Then
                         ItemStructure.Error = ErrorCase.UserAuthenticationError
-                    ElseIf outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso [String].Compare(Convert.ToString(ItemStructure.GroupIdentifier), Convert.ToString(outPost.Shared.Main.Structure_Property(Session).GroupIdentifier)) <> 0 Then
+                    ElseIf outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso ItemStructure.GroupIdentifier <> outPost.Shared.Main.Structure_Property(Session).GroupIdentifier Then
                         ItemStructure.Error = ErrorCase.UserAuthenticationError
                     Else
                         If Context.Request.QueryString(0).Split(Convert.ToChar("!")).Length > 1 Then
@@ -169,12 +169,10 @@ Public Class FrmItm
                             _StreamDownloader.ProcessRequest(Context)
                         Case ErrorCase.UserAuthenticationError
                             outPost.Shared.Main.Structure_Property(Session) = New SessionStructure()
-                            outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = Convert.ToInt64(ItemStructure.GroupIdentifier)
+                            outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier
                             Context.Session("RedirectURL") = Context.Request.RawUrl
                             If Context.Session("RedirectURL") IsNot Nothing Then
-                                Dim URLStr As String = outPost.Shared.Main.RedirectToLoginURL("redirect", "local")
-
-                                Response.AppendHeader("Refresh", "0;URL=" & URLStr)
+                                Response.AppendHeader("Refresh", "0;URL=" & outPost.Shared.Main.RedirectToLoginURL("redirect", "local"))
                             End If
                     End Select
 
@@ -184,13 +182,13 @@ Public Class FrmItm
                 If Request("fdr") IsNot Nothing Then
                     Dim ItemStructure As SessionStructure
                     If Request.QueryString.Count > 1 AndAlso Request.QueryString(1).ToLower = "all.zip".ToLower Then
-                        ItemStructure = RequestGetMultipleFiles(Convert.ToInt64(GetRecordIdFrom), _
+                        ItemStructure = RequestGetMultipleFiles(GetRecordIdFrom, _
                                                                 True, _
                                                                 0, _
                                                                 "", _
                                                                 True)
                     Else
-                        ItemStructure = RequestGetMultipleFiles(Convert.ToInt64(GetRecordIdFrom), False, 0, "", True)
+                        ItemStructure = RequestGetMultipleFiles(GetRecordIdFrom, False, 0, "", True)
                     End If
 
                     If outPost.Shared.Main.Structure_Property(Session) IsNot Nothing AndAlso Convert.ToBoolean(Context.Session("IsAuthenticated")) AndAlso outPost.Shared.Main.Structure_Property(Session).GroupIdentifier = ItemStructure.GroupIdentifier Then
@@ -243,7 +241,7 @@ Public Class FrmItm
                         Case "testCon".ToLower
                             Response.Clear()
                             If Request.QueryString.Count > 1 Then
-                                If Request.QueryString(1).ToString.ToLower = Convert.ToString(Veltarix.Client.Main.Get_UserID).ToLower Then
+                                If Request.QueryString(1).ToString.ToLower = Veltarix.Client.Main.Get_UserID.ToLower Then
                                     Response.Write("1@")
                                 Else
                                     Response.Write("0@")

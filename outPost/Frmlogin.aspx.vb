@@ -67,7 +67,7 @@ Partial Class Frmlogin
 
 
                         Me.DisposeControls()
-                        If Request.QueryString(1).ToString.ToLower = CStr(Veltarix.Client.Main.Get_UserID).ToLower Then
+                        If Request.QueryString(1).ToString.ToLower = Veltarix.Client.Main.Get_UserID.ToLower Then
                             Response.Write("1@")
                         Else
                             Response.Write("0@")
@@ -373,7 +373,7 @@ Partial Class Frmlogin
         Else
 
 
-            Dim GroupIdentifier As Long = CLng(Structure_Property(Session).GroupIdentifier)
+            Dim GroupIdentifier As Long = Structure_Property(Session).GroupIdentifier
 
             SetCompressedStream(Me.Context.ApplicationInstance)
 
@@ -383,7 +383,7 @@ Partial Class Frmlogin
                 RaiseHttpEvents(EventAction.PackageOpened, Structure_Property(Session), Nothing)
                 Response.Write(str)
             Else
-                Response.Write("Access denied [002]" & Environment.NewLine & "PackID: " & CStr(GroupIdentifier))
+                Response.Write("Access denied [002]" & Environment.NewLine & "PackID: " & GroupIdentifier)
 
             End If
         End If

@@ -5,26 +5,18 @@ Public Class MainWebForm
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Not Request("tp") Is Nothing AndAlso Request("tp").ToString <> "" Then
-            Dim X_SCOPE As Object()
-            If X_SCOPE Is Nothing Then
-                ReDim X_SCOPE(2)
-                X_SCOPE(0) = Request("tp")
-                X_SCOPE(1) = Request("id")
-                Response.Write("<html><head>" & _
-                               "<TITLE>Header, Footer and Contents Frameset</TITLE>" & _
-                               "<meta name='GENERATOR' content='Microsoft Visual Studio .NET 7.1'>" & _
-                               "<meta content='http://schemas.microsoft.com/intellisense/ie5' name='vs_targetSchema'>" & _
-                               "</head>" & _
-                               "<frameset rows='64,*' border='1' FRAMESPACING='2' TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0'>" & _
-                               "	<frame name='header' src='logo.aspx' scrolling='no' border='0' frameborder='no' noresize TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0' > " & _
-                               "	<frameset  >" & _
-                               "		<frame name='contents' src='hts.aspx?tp=" & Server.UrlEncode(Convert.ToString(X_SCOPE(0))) & "&id=" & Server.UrlEncode(Convert.ToString(X_SCOPE(1))) & "'" & _
-                               " TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0' FRAMEBORDER='0' BORDER='0'>" & _
-                               "	</frameset>" & _
-                               "</frameset></html>")
-
-
-            End If
+            Response.Write("<html><head>" & _
+                           "<TITLE>Header, Footer and Contents Frameset</TITLE>" & _
+                           "<meta name='GENERATOR' content='Microsoft Visual Studio .NET 7.1'>" & _
+                           "<meta content='http://schemas.microsoft.com/intellisense/ie5' name='vs_targetSchema'>" & _
+                           "</head>" & _
+                           "<frameset rows='64,*' border='1' FRAMESPACING='2' TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0'>" & _
+                           "	<frame name='header' src='logo.aspx' scrolling='no' border='0' frameborder='no' noresize TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0' > " & _
+                           "	<frameset  >" & _
+                           "		<frame name='contents' src='hts.aspx?tp=" & Server.UrlEncode(Request("tp")) & "&id=" & Server.UrlEncode(Request("id")) & "'" & _
+                           " TOPMARGIN='0' LEFTMARGIN='0' MARGINHEIGHT='0' MARGINWIDTH='0' FRAMEBORDER='0' BORDER='0'>" & _
+                           "	</frameset>" & _
+                           "</frameset></html>")
 
         End If
     End Sub

@@ -118,10 +118,7 @@ Public Class Main
 
 			End If
 
-			Dim dt1, d2 As Date
-			Dim d1 As Date = New Date(1, 1, 1, 0, 0, 0)
-			dt1 = d1
-			d2 = dt1.AddSeconds(CDbl(secondsLeft))
+			Dim d2 As Date = Date.MinValue.AddSeconds(CDbl(secondsLeft))
 
 			Hours = (d2.Day - 1) * 24 + d2.Hour
 			TimeLeft = Nothing
@@ -134,9 +131,6 @@ Public Class Main
 				TimeLeft &= d2.Second & " sec"
 			End If
 
-
-			dt1 = New Date
-			d2 = New Date
 			Return TimeLeft
 		End Get
 
