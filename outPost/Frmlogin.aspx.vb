@@ -162,9 +162,9 @@ Partial Class Frmlogin
                 Select Case CInt(Session("PrivacyMethod"))
 
                     'anybody can try to login
-                    Case 0
+                    Case Frmlogin.LoginState.None
                         IsPortalAccess = True
-                    Case 1
+                    Case Frmlogin.LoginState.SimpleName
                         ' username required
                         If Not Veltarix.Client.Main.IsLocalConnection(Request.UserHostAddress) Then
                             loginStyle(Frmlogin.LoginState.SimpleName)
@@ -172,11 +172,11 @@ Partial Class Frmlogin
                             IsPortalAccess = True
                         End If
 
-                    Case 2
+                    Case Frmlogin.LoginState.Password
                         'password required
                         Me.loginStyle(Frmlogin.LoginState.Password)
 
-                    Case 3
+                    Case Frmlogin.LoginState.UsernameAndPassword
                         ' username and password required
                         Me.loginStyle(Frmlogin.LoginState.UsernameAndPassword)
 
@@ -208,11 +208,11 @@ Partial Class Frmlogin
         Dim FinalTest As Boolean
         Select Case CInt(Session("PrivacyMethod"))
 
-            Case 0
+            Case Frmlogin.LoginState.None
                 Structure_Property(Session).LoginUserName = Me.TxtUserName.Text
                 FinalTest = True
 
-            Case 1
+            Case Frmlogin.LoginState.SimpleName
 
                 If TxtUserName.Text <> "" Then
                     Structure_Property(Session).LoginUserName = TxtUserName.Text
@@ -227,7 +227,7 @@ Partial Class Frmlogin
 
                 End If
 
-            Case 2
+            Case Frmlogin.LoginState.Password
 
                 If Structure_Property(Session).LoginPassword = Me.TxtPassword.Text Then
 
@@ -247,7 +247,7 @@ Partial Class Frmlogin
                 End If
 
 
-            Case 3
+            Case Frmlogin.LoginState.UsernameAndPassword
 
                 Structure_Property(Session).LoginUserName = Me.TxtUserName.Text
 

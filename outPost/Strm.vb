@@ -47,7 +47,7 @@ Public Class Strm
 			ItemSession.LoginUserName = "Somebody"
 		End If
 
-		If (ItemSession.Error <> 0) Then
+		If (ItemSession.Error <> ErrorCase.NoError) Then
 			Exit Sub
 		End If
 
