@@ -80,7 +80,6 @@ Public Class StreamDownloader
 		EntityTag = ItemSession.ItemIdentifier.ToString() & Path.GetExtension(FilePath)
 
 
-		Dim iFirstBuffer As Long
 		Dim bTransmitted = False
 
 
@@ -88,7 +87,6 @@ Public Class StreamDownloader
 		Dim objFile As FileInformation
 
 		Dim objResponse As System.Web.HttpResponse = objContext.Response
-		Dim objRequest As System.Web.HttpRequest = objContext.Request
 
 		Dim lBytesRead As Long
 		Dim iRead As Integer
